@@ -59,6 +59,7 @@ Public Class MyTcpClientConnection
     ''' Any other value starts no receive, but the check thread still starts.
     ''' </summary>
     Public Sub New(ByVal client As System.Net.Sockets.Socket, ByVal RecMode As Integer)
+        iRecMode = RecMode
         Select Case RecMode
             Case 0
                 Try
