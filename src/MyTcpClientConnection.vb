@@ -448,9 +448,13 @@ Public Class MyTcpClientConnection
             TimeDisConn = 0
             mobjSocket.BeginReceive(readBuffer, 0, READ_BUFFER_SIZE, System.Net.Sockets.SocketFlags.None, New System.AsyncCallback(AddressOf StreamReceiver), Nothing)
         Catch ex As Exception
-            ' The socket may already be closed here, in which case reading RemoteEndPoint throws
-            ' out of this catch.
-            RaiseEvent DisConn(Now & " StreamReceiver  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message.ToString)
+            Try
+                ' The socket may already be closed here, and then reading RemoteEndPoint throws.
+                ' The separate Try lets the removal and close below still run.
+                RaiseEvent DisConn(Now & " StreamReceiver  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message.ToString)
+            Catch ex1 As Exception
+
+            End Try
             Try
                 ClientList.Remove(mobjSocket.RemoteEndPoint.ToString)
                 UnLoadSocket()
