@@ -432,10 +432,13 @@ Public Class MyTcpClientConnection
         Try
 
             ' Zero bytes means the remote side closed the connection in an orderly way. The loop
-            ' then stops without arming another receive.
+            ' then stops without arming another receive, and the connection leaves ClientList and
+            ' closes its socket.
             Dim intCount As Int32 = mobjSocket.EndReceive(ar)
             If intCount < 1 Then
                 RaiseEvent DisConn(Now & " Client 來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷")
+                ClientList.Remove(mobjSocket.RemoteEndPoint.ToString)
+                UnLoadSocket()
                 Exit Sub
             End If
             ' A single read may hold part of a message or several messages. A UTF-8 character
@@ -477,6 +480,7 @@ Public Class MyTcpClientConnection
                 Catch ex As Exception
 
                 End Try
+                UnLoadSocket()
                 Exit Sub
             End If
             ' ASCII decoding turns every byte above 127 into '?'.
@@ -515,6 +519,7 @@ Public Class MyTcpClientConnection
                 Catch ex As Exception
 
                 End Try
+                UnLoadSocket()
                 Exit Sub
             End If
             ' Encoding.Default is the machine's ANSI code page, so the decoded text depends on the

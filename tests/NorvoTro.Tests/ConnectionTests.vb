@@ -1,5 +1,4 @@
 Imports System.Collections.Concurrent
-Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
@@ -44,8 +43,9 @@ Public Class ConnectionTests
     End Sub
 
     ''' <summary>
-    ''' Sends Bytes to a connection of RecMode, then closes the peer; returns the text that
-    ''' LineReceived raised, after checking that DisConn reports the close.
+    ''' Sends Bytes to a connection of RecMode, then closes the peer's sending side; returns the
+    ''' text that LineReceived raised, after checking that DisConn reports the close and that the
+    ''' connection then leaves ClientList and closes its socket.
     ''' </summary>
     Private Shared Function Received(ByVal Bytes() As Byte, ByVal RecMode As Integer) As String
         Dim Peer As TcpClient = Nothing
@@ -53,17 +53,22 @@ Public Class ConnectionTests
         Dim Events As New BlockingCollection(Of String)
         AddHandler Connection.LineReceived, Sub(sender, Data) Events.Add(Data)
         AddHandler Connection.DisConn, Sub(Data) Events.Add(Data)
+        Dim Key As String = Connection.ConnectIP
+        ClientList(Key) = Connection
         Try
             Peer.GetStream.Write(Bytes)
             Dim Text As String = Nothing
             Assert.True(Events.TryTake(Text, 5000))
-            Peer.Close()
+            Peer.Client.Shutdown(SocketShutdown.Send)
             Dim Message As String = Nothing
             Assert.True(Events.TryTake(Message, 5000))
             Assert.EndsWith("的連線已中斷", Message)
+            Assert.True(SeesEnd(Peer))
+            Assert.False(ClientList.ContainsKey(Key))
             Return Text
         Finally
             Connection.UnLoadSocket()
+            Peer.Close()
         End Try
     End Function
 
@@ -94,9 +99,9 @@ Public Class ConnectionTests
     Friend Shared Function SeesEnd(ByVal Peer As TcpClient) As Boolean
         Peer.ReceiveTimeout = 5000
         Try
-            Return Peer.GetStream.Read(New Byte(15) {}, 0, 16) = 0
-        Catch ex As IOException When TypeOf ex.InnerException Is SocketException
-            Return CType(ex.InnerException, SocketException).SocketErrorCode <> SocketError.TimedOut
+            Return Peer.Client.Receive(New Byte(15) {}) = 0
+        Catch ex As SocketException
+            Return ex.SocketErrorCode <> SocketError.TimedOut
         End Try
     End Function
 End Class
