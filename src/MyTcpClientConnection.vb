@@ -557,11 +557,13 @@ Public Class MyTcpClientConnection
     End Sub
 
     ''' <summary>
-    ''' Only marks the instance as disposed; the socket is closed only through UnLoadSocket.
+    ''' Marks the instance as disposed and, the first time, calls UnLoadSocket to close the socket and
+    ''' end the check thread.
     ''' </summary>
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         If Me.disposed = False Then
             If disposing Then
+                UnLoadSocket()
             End If
         End If
         Me.disposed = True

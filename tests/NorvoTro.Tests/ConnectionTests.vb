@@ -19,12 +19,15 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
-    Public Sub UnLoadSocketEndsAPendingUtf8Receive()
+    Public Sub UnLoadSocketAndDisposeEndAPendingUtf8Receive()
         Dim Peer As TcpClient = Nothing
         Dim Connection As New MyTcpClientConnection(Accept(Peer), 0)
         ' As in the program: RaiseEvent builds its message only when a handler is attached.
         AddHandler Connection.DisConn, Sub(Data) Console.WriteLine(Data)
         Connection.UnLoadSocket()
+        Assert.True(SeesEnd(Peer))
+        Dim Disposed As New MyTcpClientConnection(Accept(Peer), 0)
+        Disposed.Dispose()
         Assert.True(SeesEnd(Peer))
         ' The aborted receive completes on the thread pool; give it time to run in this process.
         Thread.Sleep(2000)
