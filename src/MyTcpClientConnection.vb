@@ -389,7 +389,7 @@ Public Class MyTcpClientConnection
                         mobjSocket.BeginSend(sendBuffer, 0, sendBuffer.Length, System.Net.Sockets.SocketFlags.None, Nothing, Nothing)
 
                     Catch ex As Exception
-                        RaiseEvent DisConn(Now & " SendData  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message.ToString)
+                        RaiseEvent DisConn(Now & " SendData  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message)
                         UnLoadSocket()
                     End Try
                 Case 1
@@ -398,7 +398,7 @@ Public Class MyTcpClientConnection
                         mobjSocket.BeginSend(sendBuffer, 0, sendBuffer.Length, System.Net.Sockets.SocketFlags.None, Nothing, Nothing)
 
                     Catch ex As Exception
-                        RaiseEvent DisConn(Now & " SendData  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message.ToString)
+                        RaiseEvent DisConn(Now & " SendData  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message)
                         Try
                             ' ClientList is keyed by the remote endpoint text (ip:port). Reading
                             ' RemoteEndPoint throws once the socket is closed, hence the inner
@@ -413,7 +413,7 @@ Public Class MyTcpClientConnection
                         sendBuffer = Encoding.ASCII.GetBytes(Data)
                         mobjSocket.BeginSend(sendBuffer, 0, sendBuffer.Length, System.Net.Sockets.SocketFlags.None, Nothing, Nothing)
                     Catch ex As Exception
-                        RaiseEvent DisConn(Now & " SendData  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message.ToString)
+                        RaiseEvent DisConn(Now & " SendData  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message)
                         Try
                             ClientList.Remove(mobjSocket.RemoteEndPoint.ToString)
                             UnLoadSocket()
@@ -454,7 +454,7 @@ Public Class MyTcpClientConnection
             Try
                 ' The socket may already be closed here, and then reading RemoteEndPoint throws.
                 ' The separate Try lets the removal and close below still run.
-                RaiseEvent DisConn(Now & " StreamReceiver  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message.ToString)
+                RaiseEvent DisConn(Now & " StreamReceiver  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message)
             Catch ex1 As Exception
 
             End Try
@@ -484,7 +484,7 @@ Public Class MyTcpClientConnection
                 Exit Sub
             End If
             ' ASCII decoding turns every byte above 127 into '?'.
-            Dim Data As String = Encoding.ASCII.GetString(readBuffer, 0, intCount).ToString
+            Dim Data As String = Encoding.ASCII.GetString(readBuffer, 0, intCount)
             RaiseEvent LineReceived(Me, Data)
             TimeDisConn = 0
             mobjSocket.BeginReceive(readBuffer, 0, READ_BUFFER_SIZE, System.Net.Sockets.SocketFlags.None, New System.AsyncCallback(AddressOf StreamReceiver2), Nothing)
@@ -492,7 +492,7 @@ Public Class MyTcpClientConnection
             Try
                 ' Building the message reads RemoteEndPoint, which throws on a closed socket. The
                 ' separate Try lets the removal and close below still run.
-                RaiseEvent DisConn(Now & " StreamReceiver2  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message.ToString)
+                RaiseEvent DisConn(Now & " StreamReceiver2  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message)
             Catch ex1 As Exception
 
             End Try
@@ -524,13 +524,13 @@ Public Class MyTcpClientConnection
             End If
             ' Encoding.Default is the machine's ANSI code page, so the decoded text depends on the
             ' system's regional settings.
-            Dim Data As String = Encoding.Default.GetString(readBuffer, 0, intCount).ToString
+            Dim Data As String = Encoding.Default.GetString(readBuffer, 0, intCount)
             RaiseEvent LineReceived(Me, Data)
             TimeDisConn = 0
             mobjSocket.BeginReceive(readBuffer, 0, READ_BUFFER_SIZE, System.Net.Sockets.SocketFlags.None, New System.AsyncCallback(AddressOf StreamReceiver3), Nothing)
         Catch ex As Exception
             Try
-                RaiseEvent DisConn(Now & " StreamReceiver3  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message.ToString)
+                RaiseEvent DisConn(Now & " StreamReceiver3  來自 " + mobjSocket.RemoteEndPoint.ToString + " 的連線已中斷 " & ex.Message)
                 ClientList.Remove(mobjSocket.RemoteEndPoint.ToString)
                 UnLoadSocket()
             Catch ex2 As Exception
