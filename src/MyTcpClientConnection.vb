@@ -22,7 +22,7 @@ Public Class MyTcpClientConnection
     Private Const READ_BUFFER_SIZE As Integer = 1023
     Private Const SEND_BUFFER_SIZE As Integer = 1023
     Private readBuffer(READ_BUFFER_SIZE) As Byte
-    Private sendBuffer(READ_BUFFER_SIZE) As Byte
+    Private sendBuffer(SEND_BUFFER_SIZE) As Byte
     Private strName As String
 
     Private strReqState As String = ""
