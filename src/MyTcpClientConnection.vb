@@ -45,7 +45,7 @@ Public Class MyTcpClientConnection
     Dim CheckStateService As Boolean
     Dim iCheckFlag As Integer
     Dim sJobIDSN As String
-    Dim sJobIDSN2 As Integer
+    Dim iJobIDSN2 As Integer
     Dim iUserUsePoint As Single
     Dim iRecMode As Integer
 
@@ -235,10 +235,10 @@ Public Class MyTcpClientConnection
 
     Public Property JobIDSN2() As Integer
         Get
-            Return sJobIDSN2
+            Return iJobIDSN2
         End Get
         Set(ByVal Value As Integer)
-            sJobIDSN2 = Value
+            iJobIDSN2 = Value
         End Set
     End Property
 
