@@ -22,11 +22,11 @@ Module Module1
     Public gUnLockTime As Long
     Public gWarningTime As Long
     ''' <summary>
-    ''' This is the ANSI entry point. lpretrunedstring must already be a string of nSize characters,
+    ''' This is the ANSI entry point. lpReturnedString must already be a string of nSize characters,
     ''' because the call writes the value into it. The return value is the number of characters
     ''' copied.
     ''' </summary>
-    Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpdefault As String, ByVal lpretrunedstring As String, ByVal nSize As Integer, ByVal lpFilename As String) As Integer
+    Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFilename As String) As Integer
     Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFilename As String) As Integer
     Public gServerIP As String
     Public gHasServerRespone As Boolean
